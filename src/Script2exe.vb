@@ -52,11 +52,12 @@ Class Script2exe
             p.StandardInput.WriteLine("")
             p.StandardInput.WriteLine("print ""Shiritori.awk V.300 2020/11/21 "" > STDERR")
             p.StandardInput.WriteLine("print ""◇しりとりナンクロパズル自動作成プログラム◇""   > STDERR")
-            ' ARGC includes the program name, so a value below 2 means no file was named. exit in
-            ' BEGIN still runs END, and ERROR makes END return at once.
-            p.StandardInput.WriteLine("	if(ARGC < 2){")
+            ' ARGC includes the program name, so a value below 3 means the settings file or the
+            ' dictionary was not named. exit in BEGIN still runs END, and ERROR makes END return at
+            ' once.
+            p.StandardInput.WriteLine("	if(ARGC < 3){")
             p.StandardInput.WriteLine("		print""USAGE:""")
-            p.StandardInput.WriteLine("		print ""Shiritori.exe  [Qconfig.txt] KANJI_WordDic.txt""")
+            p.StandardInput.WriteLine("		print ""Shiritori.exe  Qconfig.txt KANJI_WordDic.txt""")
             p.StandardInput.WriteLine("		ERROR=1;")
             p.StandardInput.WriteLine("		exit;")
             p.StandardInput.WriteLine("	}")
@@ -707,7 +708,7 @@ Class Script2exe
             p.StandardInput.WriteLine("        if(num_arr <= 1) return")
             p.StandardInput.WriteLine("")
             p.StandardInput.WriteLine("    for (i = end; i >= st; i--) {")
-            p.StandardInput.WriteLine("        j = int((num_arr-1) * rand())+ st;")
+            p.StandardInput.WriteLine("        j = int(num_arr * rand())+ st;")
             p.StandardInput.WriteLine("")
             p.StandardInput.WriteLine("		if(i != j){")
             p.StandardInput.WriteLine("        tmp = arr[i];")
@@ -810,7 +811,7 @@ Class Script2exe
             p.StandardInput.WriteLine("				else if(B[x,y]==""  ""){ print ""</tr>"" >> Hfname ; break;")
             p.StandardInput.WriteLine("				}else print ""<td border=\""1\"" width=\""30\"" height=\""30\"" align=\""center\"" >"" B[x,y] ""</td>"" >> Hfname")
             p.StandardInput.WriteLine("			 }")
-            p.StandardInput.WriteLine("			if(B[x-2,y] != ""  "") print ""</tr>"" >> Hfname")
+            p.StandardInput.WriteLine("			if(B[x,y] != ""  "") print ""</tr>"" >> Hfname")
             p.StandardInput.WriteLine("		}")
             p.StandardInput.WriteLine("")
             p.StandardInput.WriteLine("print ""</table>"" >> Hfname")
@@ -835,7 +836,7 @@ Class Script2exe
             p.StandardInput.WriteLine("				else if(B[x,y]==""  ""){ print ""</tr>"" >> Hfname ; break;")
             p.StandardInput.WriteLine("				}else print ""<td border=\""1\"" width=\""30\"" height=\""30\"" align=\""center\"" >"" ""　"" ""</td>"" >> Hfname")
             p.StandardInput.WriteLine("			 }")
-            p.StandardInput.WriteLine("			if(B[x-2,y] != ""  "") print ""</tr>"" >> Hfname")
+            p.StandardInput.WriteLine("			if(B[x,y] != ""  "") print ""</tr>"" >> Hfname")
             p.StandardInput.WriteLine("		}")
             p.StandardInput.WriteLine("")
             p.StandardInput.WriteLine("print ""</table>"" >> Hfname")

@@ -16,8 +16,10 @@ Public Class ScriptTests
         psi.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "App.dll"))
         If settings IsNot Nothing Then
             File.WriteAllLines(Path.Combine(folder, "Qconfig.txt"), settings)
-            File.WriteAllLines(Path.Combine(folder, "KANJI_WordDic.txt"), dictionary)
             psi.ArgumentList.Add("Qconfig.txt")
+        End If
+        If dictionary IsNot Nothing Then
+            File.WriteAllLines(Path.Combine(folder, "KANJI_WordDic.txt"), dictionary)
             psi.ArgumentList.Add("KANJI_WordDic.txt")
         End If
         Dim top = New DirectoryInfo(AppContext.BaseDirectory)
@@ -32,9 +34,10 @@ Public Class ScriptTests
         psi.StandardErrorEncoding = Text.Encoding.UTF8
         Using p = Process.Start(psi)
             Dim errors = p.StandardError.ReadToEndAsync()
-            Dim output = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Return (output, errors.Result, folder)
+            Dim output = p.StandardOutput.ReadToEndAsync()
+            ' A run that never ends is stopped, so that its test fails instead of hanging.
+            If Not p.WaitForExit(60000) Then p.Kill(True)
+            Return (output.Result, errors.Result, folder)
         End Using
     End Function
 
@@ -53,9 +56,13 @@ Public Class ScriptTests
     End Function
 
     <Fact>
-    Public Sub NoArgumentsPrintsTheUsage()
+    Public Sub TooFewArgumentsPrintTheUsage()
         Dim r = Run(Nothing, Nothing)
-        Assert.Contains("USAGE:" & vbLf & "Shiritori.exe  [Qconfig.txt] KANJI_WordDic.txt", r.Output)
+        Assert.Contains("USAGE:" & vbLf & "Shiritori.exe  Qconfig.txt KANJI_WordDic.txt", r.Output)
+        Assert.Empty(HtmlFiles(r.Folder))
+        ' A dictionary alone would be read as the settings file, leaving no word to start from.
+        r = Run(Nothing, Words)
+        Assert.Contains("USAGE:" & vbLf & "Shiritori.exe  Qconfig.txt KANJI_WordDic.txt", r.Output)
         Assert.Empty(HtmlFiles(r.Folder))
     End Sub
 
