@@ -57,13 +57,11 @@ Public Class ScriptTests
 
     <Fact>
     Public Sub TooFewArgumentsPrintTheUsage()
-        Dim r = Run(Nothing, Nothing)
-        Assert.Contains("USAGE:" & vbLf & "Shiritori.exe  Qconfig.txt KANJI_WordDic.txt", r.Output)
-        Assert.Empty(HtmlFiles(r.Folder))
         ' A dictionary alone would be read as the settings file, leaving no word to start from.
-        r = Run(Nothing, Words)
-        Assert.Contains("USAGE:" & vbLf & "Shiritori.exe  Qconfig.txt KANJI_WordDic.txt", r.Output)
-        Assert.Empty(HtmlFiles(r.Folder))
+        For Each r In {Run(Nothing, Nothing), Run(Nothing, Words)}
+            Assert.Contains("USAGE:" & vbLf & "Shiritori.exe  Qconfig.txt KANJI_WordDic.txt", r.Output)
+            Assert.Empty(HtmlFiles(r.Folder))
+        Next
     End Sub
 
     <Fact>
