@@ -12,8 +12,7 @@ Class Script2exe
 
         ' With no arguments, ARGC is 1 inside the script, so BEGIN prints the usage and END stops
         ' at once.
-        If args.Length = 0 Then
-        Else
+        If args.Length <> 0 Then
             Dim arg As String
             For Each arg In args
                 ' Arguments are joined with single spaces and not quoted, so each must be free of
